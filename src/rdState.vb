@@ -10,12 +10,7 @@ Friend Class rdState
     '''node, or no such attribute, the token becomes "". The other arguments are taken as the
     '''callers pass them.</summary>
     Public Function sReplaceTokens(ByVal sText As String, ByVal bOption1 As Boolean, ByVal xmlDataNode As XmlNode, ByVal sOption As String, ByVal bOption2 As Boolean, ByVal oOption1 As Object, ByVal bOption3 As Boolean, ByVal bOption4 As Boolean, ByVal oOption2 As Object) As String
-        Return Regex.Replace(sText, "@Data\.([^~]+)~", Function(m As Match) sGetDataValue(xmlDataNode, m.Groups(1).Value))
-    End Function
-
-    Private Function sGetDataValue(ByVal xmlDataNode As XmlNode, ByVal sColumn As String) As String
-        If IsNothing(xmlDataNode) OrElse IsNothing(xmlDataNode.Attributes(sColumn)) Then Return ""
-        Return xmlDataNode.Attributes(sColumn).Value
+        Return Regex.Replace(sText, "@Data\.([^~]+)~", Function(m As Match) If(xmlDataNode?.Attributes(m.Groups(1).Value)?.Value, ""))
     End Function
 
     '''<summary>The folder of the running program.</summary>

@@ -52,11 +52,13 @@ Public Class rdPdfTemplateTests
         Dim reader As New PdfReader(sOutput)
         Assert.Equal(2, reader.NumberOfPages)
         Assert.Empty(reader.AcroFields.Fields)
-        Assert.Contains("(Ada)", sPageText(reader, 1))
-        Assert.Contains("(2)", sPageText(reader, 1))
-        Assert.DoesNotContain("(Alan)", sPageText(reader, 1))
-        Assert.Contains("(Alan)", sPageText(reader, 2))
-        Assert.Contains("(3)", sPageText(reader, 2))
+        Dim sPage1 As String = sPageText(reader, 1)
+        Dim sPage2 As String = sPageText(reader, 2)
+        Assert.Contains("(Ada)", sPage1)
+        Assert.Contains("(2)", sPage1)
+        Assert.DoesNotContain("(Alan)", sPage1)
+        Assert.Contains("(Alan)", sPage2)
+        Assert.Contains("(3)", sPage2)
     End Sub
 
     <Fact>

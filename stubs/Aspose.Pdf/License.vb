@@ -6,7 +6,7 @@ Namespace Aspose.Pdf
 
     Public Class License
 
-        Friend Const EvaluationLine As String = "Evaluation copy: no licence applied"
+        Private Const EvaluationLine As String = "Evaluation copy: no licence applied"
 
         '''<summary>Refuses every licence; the library stays unlicensed.</summary>
         Public Sub SetLicense(ByVal licenseStream As Stream)
