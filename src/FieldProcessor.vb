@@ -11,7 +11,7 @@ Friend Class FieldProcessor
     '''<summary>The Regex object used to match copied form fields.</summary>
     Private rePattern2 As Regex = Nothing
     '''<summary>The Regex patterns used to match form fields.</summary>
-    Private sFormFieldPatterns() As String = New String() {"^((\.|_)\d+)*$", "^\S+((\\\.|_)\d+)*\[\d+]$"}
+    Private sFormFieldPatterns() As String = New String() {"^((\.|_)\d+)*$", "^\S+\.((\\\.|_)\d+)*\[\d+]$"}
     '''<summary>An array of Strings containing the PDF form's field names.</summary>
     Private sFormFields() As String = Nothing
     '''<summary>A Hashtable of Strings containing the datarow's processed field
@@ -96,12 +96,12 @@ Friend Class FieldProcessor
     Public Sub subProcessField(ByVal sFieldName As String)
         Dim sFormField As String
 
-        ' Puts the name right after "^". For "Name" the pattern becomes "^Name((\.|_)\d+)*$",
-        ' which matches "Name", "Name_1" and "Name.1_2".
-        sFormFieldPatterns(0) = sFormFieldPatterns(0).Insert(1, sFieldName)
-        ' Puts the name after "^\S+", so it matches prefixed names such as "form1[0].Name[0]"
-        ' or "f[0].Name\.3[0]".
-        sFormFieldPatterns(1) = sFormFieldPatterns(1).Insert(4, sFieldName)
+        ' Puts the escaped name right after "^". For "Name" the pattern becomes
+        ' "^Name((\.|_)\d+)*$", which matches "Name", "Name_1" and "Name.1_2".
+        sFormFieldPatterns(0) = sFormFieldPatterns(0).Insert(1, Regex.Escape(sFieldName))
+        ' Puts the escaped name after "^\S+\.", so it matches prefixed names such as
+        ' "form1[0].Name[0]" or "f[0].Name\.3[0]", but not "form1[0].LastName[0]".
+        sFormFieldPatterns(1) = sFormFieldPatterns(1).Insert(6, Regex.Escape(sFieldName))
 
         rePattern1 = New Regex(sFormFieldPatterns(0))
         rePattern2 = New Regex(sFormFieldPatterns(1))
@@ -139,8 +139,8 @@ Friend Class FieldProcessor
     '''processed field list.  Pattern 2 is the
     '''"field_name[0]" type (Copy of "field_name")</summary>
     Private Sub subProcessPattern2Field(ByVal sFormFieldName As String, ByVal sDefFieldName As String)
-        Dim rePattern2_1 As New Regex("^\S+" & sDefFieldName & "\[(\d+)]$")
-        Dim rePattern2_2 As New Regex("^\S+(" & sDefFieldName & "((\\\.|_)\d+)+)\[\d+]$")
+        Dim rePattern2_1 As New Regex("^\S+" & Regex.Escape(sDefFieldName) & "\[(\d+)]$")
+        Dim rePattern2_2 As New Regex("^\S+(" & Regex.Escape(sDefFieldName) & "((\\\.|_)\d+)+)\[\d+]$")
 
         If rePattern2_2.Match(sFormFieldName).Success Then
             Dim sTemp As String
@@ -164,15 +164,15 @@ Friend Class FieldProcessor
 
     Private Function bIsDuplicatedField(ByVal sFormFieldName As String) As Boolean
         Dim sString2 As String
-        sString2 = sFormFieldName & "[1]"
+        sString2 = "." & sFormFieldName & "[1]"
 
         '  Find out if there is a "field[1]" type field name in the form
         '  to find out if the first field is a copy.  In this pattern type
         '  the first field has "[0]" on the field name, and the second
         '  and last would end with the same name and "[1]"
         For Each sString1 As String In sFormFields
-            ' True when any field ends with the name plus "[1]", e.g. "Name" when
-            ' "f[0].Name[1]" exists.
+            ' True when any field ends with "." and the name plus "[1]", e.g. "Name" when
+            ' "f[0].Name[1]" exists, but not when only "f[0].LastName[1]" does.
             If sString1.EndsWith(sString2) Then
                 Return True
             End If

@@ -52,6 +52,7 @@ Public Class rdPdfTemplate
 
         fp = New FieldProcessor(formExtractor.FieldNames)
         arrFormFields = New ArrayList(fp.arrGetFriendlyFieldNames(bPreserveCopies))
+        formExtractor.Close()
 
         xmlDocument.LoadXml("<PdfFormFields />")
 
@@ -170,6 +171,7 @@ Public Class rdPdfTemplate
                 subFillForm(xelDataSourceRow)
             End If
         Next
+        pdfForm.Close()
 
         ' With global flattening no list is passed, and the per-field removals are ignored.
         If mbFlattenFields Then mUnFlattenedFields = Nothing
@@ -221,6 +223,7 @@ Public Class rdPdfTemplate
                         End If
                     Next
                 Else
+                    ' subFillFields has taken the matching form fields out of the list.
                     ' ArrayList.Remove does nothing when the name is already gone, so
                     ' repeating this for each row is harmless.
                     mUnFlattenedFields.Remove(pf.Name)
@@ -254,6 +257,7 @@ Public Class rdPdfTemplate
                 ' Per-row mode only stores values. AutoFiller writes them into the forms
                 ' later.
                 dtFormData.Rows(dtFormData.Rows.Count - 1).Item(sKey) = sGetFieldValue(fp.FieldList(sKey), pf, xmlData)
+                If pf.IsFlattened Then mUnFlattenedFields.Remove(sKey)
             End If
         Next
     End Sub

@@ -8,11 +8,11 @@ Public Class rdPdfTemplateTests
 
     <Fact>
     Public Sub ListsFriendlyFieldNames()
-        Dim sTemplate As String = sMakeTemplate(Path.Combine(msFolder, "t.pdf"), "Name", "Name_1", "f[0].p[0].Addr[0]", "f[0].p[0].Addr[1]")
+        Dim sTemplate As String = sMakeTemplate(Path.Combine(msFolder, "t.pdf"), "Name", "Name_1", "f[0].p[0].Addr[0]", "f[0].p[0].Addr[1]", "f[0].p[0].City[0]", "f[0].p[0].OldCity[1]")
         Dim sNames = Function(bPreserveCopies As Boolean) New rdPdfTemplate().xmlGetPdfFormFields(sTemplate, bPreserveCopies).SelectNodes("/PdfFormFields/PdfFormField/@Name").Cast(Of XmlNode).Select(Function(n) n.Value)
 
-        Assert.Equal({"Addr", "Name"}, sNames(True))
-        Assert.Equal({"Addr.0", "Addr.1", "Name", "Name_1"}, sNames(False))
+        Assert.Equal({"Addr", "City", "Name", "OldCity"}, sNames(True))
+        Assert.Equal({"Addr.0", "Addr.1", "City", "Name", "Name_1", "OldCity.1"}, sNames(False))
     End Sub
 
     <Fact>
@@ -20,8 +20,9 @@ Public Class rdPdfTemplateTests
         Dim sOutput As String = Path.Combine(msFolder, "out.pdf")
         CultureInfo.CurrentCulture = New CultureInfo("en-US")
         subMake(<PdfDefinition PdfFormOutputFilename=<%= sOutput %>>
-                    <PdfForm PdfFormTemplateFilename=<%= sMakeTemplate(Path.Combine(msFolder, "t.pdf"), "Name", "Name_1", "Amount", "Total", "Note") %> PdfFormMode="OneForm">
+                    <PdfForm PdfFormTemplateFilename=<%= sMakeTemplate(Path.Combine(msFolder, "t.pdf"), "Name", "Name_1", "f[0].p[0].LastName[0]", "Price(USD)", "Amount", "Total", "Note") %> PdfFormMode="OneForm">
                         <PdfFormField Name="Name" Value="@Data.First~"/>
+                        <PdfFormField Name="Price(USD)" Value="@Data.Amount~"/>
                         <PdfFormField Name="Amount" Value="@Data.Amount~" Format="#,##0.00" Flatten="True"/>
                         <PdfFormField Name="Total" Value="=IIF(@Data.Amount~ > 1000, 'big', 'small')"/>
                         <PdfFormField Name="Note" Value="=@Data.Amount~ *"/>
@@ -32,6 +33,8 @@ Public Class rdPdfTemplateTests
         Dim reader As New PdfReader(sOutput)
         Assert.Equal("Ada", reader.AcroFields.GetField("Name"))
         Assert.Equal("Alan", reader.AcroFields.GetField("Name_1"))
+        Assert.Equal("", reader.AcroFields.GetField("f[0].p[0].LastName[0]"))
+        Assert.Equal("1234.5", reader.AcroFields.GetField("Price(USD)"))
         Assert.Equal("big", reader.AcroFields.GetField("Total"))
         Assert.Equal("???", reader.AcroFields.GetField("Note"))
         Assert.False(reader.AcroFields.Fields.ContainsKey("Amount"))
@@ -59,6 +62,17 @@ Public Class rdPdfTemplateTests
         Assert.DoesNotContain("(Alan)", sPage1)
         Assert.Contains("(Alan)", sPage2)
         Assert.Contains("(3)", sPage2)
+
+        ' A per-field flatten reaches the prefixed form field too.
+        subMake(<PdfDefinition PdfFormOutputFilename=<%= sOutput %>>
+                    <PdfForm PdfFormTemplateFilename=<%= sMakeTemplate(Path.Combine(msFolder, "t.pdf"), "f[0].p[0].Name[0]", "Total") %> PdfFormMode="OneFormPerDataRow">
+                        <PdfFormField Name="Name" Value="@Data.First~" Flatten="True"/>
+                    </PdfForm>
+                </PdfDefinition>,
+                <Data><Row First="Ada"/></Data>)
+        reader = New PdfReader(sOutput)
+        Assert.Equal({"Total"}, reader.AcroFields.Fields.Keys)
+        Assert.Contains("(Ada)", sPageText(reader, 1))
     End Sub
 
     <Fact>

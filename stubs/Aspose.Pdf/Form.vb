@@ -46,6 +46,11 @@ Namespace Aspose.Pdf.Facades
             mbFlattenAll = True
         End Sub
 
+        '''<summary>Releases the input form without saving.</summary>
+        Public Sub Close()
+            mReader.Close()
+        End Sub
+
         Public Sub Save()
             subWrite(New FileStream(msOutputFile, FileMode.Create))
         End Sub
