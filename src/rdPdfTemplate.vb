@@ -140,7 +140,6 @@ Public Class rdPdfTemplate
     End Sub
 
     Private Sub subCreateMergedPdfForm(ByVal xmlDataSource As XmlDocument)
-        Dim dbtColumn As DataColumn
         Dim sFieldName As String
         Dim xelDataSourceRow As XmlElement
         Dim afMergedDocuments As AutoFiller
@@ -236,19 +235,10 @@ Public Class rdPdfTemplate
     Private Sub subFillFields(ByVal pf As PdfFormField, ByVal xmlData As XmlElement)
         Dim fp As FieldProcessor
         Dim sKey As String
-        Dim xmlDeclaration As XmlDeclaration
-        Dim xmlDocument As XmlDocument
-        Dim xmlRoot As XmlElement
 
         ' A new processor for each field, because subProcessField changes its stored patterns.
         fp = New FieldProcessor(pdfForm.FieldNames)
         fp.subProcessField(pf.Name)
-
-        xmlDocument = New XmlDocument
-        xmlDeclaration = xmlDocument.CreateXmlDeclaration("1.0", "utf-8", Nothing)
-        xmlDocument.AppendChild(xmlDeclaration)
-        xmlRoot = xmlDocument.CreateElement("fields")
-        xmlDocument.AppendChild(xmlRoot)
 
         For Each sKey In fp.FieldList.Keys
             If msPdfFormMode = "OneForm" Then
@@ -265,7 +255,6 @@ Public Class rdPdfTemplate
     Private Function sGetFieldValue(ByVal sFieldSuffix As String, ByVal pf As PdfFormField, ByVal xmlData As XmlElement) As String
         Dim sXPath As String = Nothing
         Dim sValue As String = Nothing
-        Dim utl As New rdUtility
         Dim xnod As XmlNode = Nothing
 
         ' A suffix with no "." uses the first data child in OneForm mode, and the row element
@@ -304,11 +293,9 @@ Public Class rdPdfTemplate
     End Function
 
     Private Function sGetXPath(ByVal sFieldSuffix As String, ByVal xmlData As XmlElement) As String
-        Dim i As Integer
         Dim nNode As Integer
         Dim arrIndex As ArrayList = Nothing
         Dim sXPath As String = String.Empty
-        Dim xNodeList As XmlNodeList = Nothing
 
         arrIndex = nGetIndexArray(sFieldSuffix)
 
