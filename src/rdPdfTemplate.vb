@@ -159,7 +159,7 @@ Public Class rdPdfTemplate
             mUnFlattenedFields.Add(sFieldName)
             ' One String column per form field, so every key that FieldProcessor returns has a
             ' column to write into.
-            dccColumns.Add(sFieldName, System.Type.GetType("System.String"))
+            dccColumns.Add(sFieldName, GetType(String))
         Next
 
         For Each xelDataSourceRow In xmlDataSource.DocumentElement.ChildNodes
@@ -179,7 +179,7 @@ Public Class rdPdfTemplate
         afMergedDocuments.InputFileName = msPdfFormInputFilename
         afMergedDocuments.OutputFileName = msPdfFormOutputFilename
         If Not IsNothing(mUnFlattenedFields) Then
-            afMergedDocuments.UnFlattenFields = mUnFlattenedFields.ToArray(System.Type.GetType("System.String"))
+            afMergedDocuments.UnFlattenFields = mUnFlattenedFields.ToArray(GetType(String))
         End If
 
         afMergedDocuments.ImportDataTable(dtFormData)
