@@ -26,8 +26,8 @@ Friend Class FieldProcessor
     End Property
 
     '''<summary>Creates the FieldProcessor object.  The field list is passed in.</summary>
-    Public Sub New(ByRef sFieldsNames() As String)
-        Me.sFormFields = sFieldsNames
+    Public Sub New(ByRef sFieldNames() As String)
+        Me.sFormFields = sFieldNames
         htProcessedFieldList = New Hashtable
 
     End Sub
@@ -139,22 +139,22 @@ Friend Class FieldProcessor
     '''processed field list.  Pattern 2 is the
     '''"field_name[0]" type (Copy of "field_name")</summary>
     Private Sub subProcessPattern2Field(ByVal sFormFieldName As String, ByVal sDefFieldName As String)
-        Dim rePattern2_1 As New Regex("^\S+" & Regex.Escape(sDefFieldName) & "\[(\d+)]$")
-        Dim rePattern2_2 As New Regex("^\S+(" & Regex.Escape(sDefFieldName) & "((\\\.|_)\d+)+)\[\d+]$")
+        Dim reIndexPattern As New Regex("^\S+" & Regex.Escape(sDefFieldName) & "\[(\d+)]$")
+        Dim reSuffixPattern As New Regex("^\S+(" & Regex.Escape(sDefFieldName) & "((\\\.|_)\d+)+)\[\d+]$")
 
-        If rePattern2_2.Match(sFormFieldName).Success Then
-            Dim sTemp As String
+        If reSuffixPattern.Match(sFormFieldName).Success Then
+            Dim sCopyName As String
             ' "f[0].Name\.3[0]" gives group 1 "Name\.3". That becomes "Name.3" and then the
             ' suffix ".3".
-            sTemp = rePattern2_2.Match(sFormFieldName).Groups(1).Value.Replace("\.", ".")
-            htProcessedFieldList.Add(sFormFieldName, sTemp.Replace(sDefFieldName, "").Replace("_", "."))
-        ElseIf rePattern2_1.Match(sFormFieldName).Success Then
-            Dim sTemp As String
-            sTemp = rePattern2_1.Match(sFormFieldName).Groups(1).Value
+            sCopyName = reSuffixPattern.Match(sFormFieldName).Groups(1).Value.Replace("\.", ".")
+            htProcessedFieldList.Add(sFormFieldName, sCopyName.Replace(sDefFieldName, "").Replace("_", "."))
+        ElseIf reIndexPattern.Match(sFormFieldName).Success Then
+            Dim sIndex As String
+            sIndex = reIndexPattern.Match(sFormFieldName).Groups(1).Value
             If bIsDuplicatedField(sDefFieldName) Then
                 ' "Name[0]" gives ".0", which selects the first data child. Without a "[1]"
                 ' copy the field gets the default " ".
-                htProcessedFieldList.Add(sFormFieldName, "." & sTemp)
+                htProcessedFieldList.Add(sFormFieldName, "." & sIndex)
             Else
                 htProcessedFieldList.Add(sFormFieldName, " ")
             End If
@@ -162,18 +162,18 @@ Friend Class FieldProcessor
 
     End Sub
 
-    Private Function bIsDuplicatedField(ByVal sFormFieldName As String) As Boolean
-        Dim sString2 As String
-        sString2 = "." & sFormFieldName & "[1]"
+    Private Function bIsDuplicatedField(ByVal sFieldName As String) As Boolean
+        Dim sCopyEnding As String
+        sCopyEnding = "." & sFieldName & "[1]"
 
         '  Find out if there is a "field[1]" type field name in the form
         '  to find out if the first field is a copy.  In this pattern type
         '  the first field has "[0]" on the field name, and the second
         '  and last would end with the same name and "[1]"
-        For Each sString1 As String In sFormFields
+        For Each sFormField As String In sFormFields
             ' True when any field ends with "." and the name plus "[1]", e.g. "Name" when
             ' "f[0].Name[1]" exists, but not when only "f[0].LastName[1]" does.
-            If sString1.EndsWith(sString2) Then
+            If sFormField.EndsWith(sCopyEnding) Then
                 Return True
             End If
         Next

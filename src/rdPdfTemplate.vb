@@ -297,7 +297,7 @@ Public Class rdPdfTemplate
         Dim arrIndex As ArrayList = Nothing
         Dim sXPath As String = String.Empty
 
-        arrIndex = nGetIndexArray(sFieldSuffix)
+        arrIndex = arrGetIndexArray(sFieldSuffix)
 
         For Each nNode In arrIndex
             sXPath = sXPath & "/*[" & (nNode + 1) & "]"
@@ -308,7 +308,7 @@ Public Class rdPdfTemplate
 
     End Function
 
-    Private Function nGetIndexArray(ByVal sFieldSuffix As String) As ArrayList
+    Private Function arrGetIndexArray(ByVal sFieldSuffix As String) As ArrayList
         Dim arrFieldSequence As New ArrayList
         Dim nValue As Integer = 0
         Dim nPosition As Integer = 0
@@ -325,7 +325,7 @@ Public Class rdPdfTemplate
         ' Reversing restores left-to-right order, e.g. [0, 3].
         arrFieldSequence.Reverse()
 
-        nGetIndexArray = arrFieldSequence
+        arrGetIndexArray = arrFieldSequence
 
     End Function
 
